@@ -65,9 +65,9 @@ Public Class ExtensionAwareTMI
         ' key exists but has no screenres value.
         Dim extKey As String = DirectCast(Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Software\Ixrino\Plugins\RDP", "screenres", "never"), String)
 
-        ' VB's = treats Nothing and "" as equal, so this check and the next match the same cases:
-        ' a missing key or an empty value. Both seed "800,600"; a stored "never" is left as it is.
-        If extKey = "" Then
+        ' VB's = treats Nothing and "" as equal, so a missing key or an empty value matches this
+        ' check and the next; this one also matches "never" (no size saved). Each seeds "800,600".
+        If extKey = "" Or extKey = "never" Then
             Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Software\Ixrino\Plugins\RDP", "screenres", "800,600", Microsoft.Win32.RegistryValueKind.String)
         End If
         If extKey = Nothing Then

@@ -212,14 +212,14 @@ Module vc_functions
         ' then C:\Users\name\Documents\IxrinoRDP\vm1.rdp for filename "vm1".
         file_path1 = System.Environment.GetFolderPath(Environment.SpecialFolder.Personal)
 
-        ' The folder name is spelled with different letter case here, below, and in the returned
-        ' path. Windows file names are case-insensitive, so all of them refer to one folder.
-        If Directory.Exists(file_path1 & "\Ixrinordp") = False Then
+        ' The folder name is spelled the same here, below, and in the returned path: file names
+        ' are case-sensitive outside Windows.
+        If Directory.Exists(file_path1 & "\IxrinoRDP") = False Then
             Directory.CreateDirectory(file_path1 & "\IxrinoRDP")
         End If
 
         ' open file to sw - write content - close it
-        sw = New StreamWriter(file_path1 & "\Ixrinordp\" & filename & ".rdp", Append, System.Text.Encoding.Unicode)
+        sw = New StreamWriter(file_path1 & "\IxrinoRDP\" & filename & ".rdp", Append, System.Text.Encoding.Unicode)
         ' Encoding.Unicode writes UTF-16 little-endian with a byte-order mark.
         sw.Write(config_string)
         ' Closing flushes the content before the path is returned, so the file is complete when
@@ -228,7 +228,7 @@ Module vc_functions
         sw.Close()
 
         'return path string
-        Return ("""" & file_path1 & "\ixrinoRDP\" & filename & ".rdp""")
+        Return ("""" & file_path1 & "\IxrinoRDP\" & filename & ".rdp""")
     End Function
 
     ' function to get screen resolution from registry
