@@ -9,6 +9,7 @@ done
 if [ -n "$need" ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null
 fi
+dotnet build example/Example.vbproj -nologo -v q
 dotnet build tests/Plugin2.Tests.vbproj -nologo -v q
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 HOME=$(mktemp -d) MONO_IOMAP=all PATH="$PWD/stubs:$PATH" \
