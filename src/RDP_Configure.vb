@@ -23,7 +23,7 @@ Public Class RDP_Configure
     Public Sub New()
         InitializeComponent()
 
-        Dim size As String = CStr(Microsoft.Win32.Registry.GetValue(RDP_KEY, "screenres", "never"))
+        Dim size As String = GetSetting("screenres")
         If cboScreenSize.Items.Contains(size) Then
             cboScreenSize.SelectedItem = size
         Else
