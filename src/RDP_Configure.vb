@@ -64,7 +64,6 @@ Public Class RDP_Configure
         AddOption(chkPinBar, "Pin the connection bar")
         AddOption(chkConsole, "Connect to the server console")
 
-
         btnSave.Name = "btnSave"
         btnSave.Text = "Save"
         btnSave.Image = My.Resources.FloppyDisk1
