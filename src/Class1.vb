@@ -96,6 +96,11 @@ Public Class ExtensionAwareTMI
                     ' The guest IP address is passed as both arguments, so the connection targets
                     ' the address rather than a DNS name.
                     buddy = find_gethostname(selected_vm_MOREF)
+                    ' A powered-off VM, or one without guest tools, reports no address to connect to.
+                    If buddy = "" Then
+                        MessageBox.Show("Could Not Connect to Specificed VM")
+                        Exit Sub
+                    End If
                     Dim str As String = assemble_RDP_connection_File(buddy, buddy)
                     Dim rdpprocess As New System.Diagnostics.Process 'this is an instance of the class used to run the process
                     rdpprocess.StartInfo.WorkingDirectory = System.Environment.SystemDirectory
@@ -122,8 +127,8 @@ Public Class ExtensionAwareTMI
                         End If
                     End If
 
-                    ' Only the process start is guarded; earlier lookup failures are not caught
-                    ' here.
+                    ' Only the process start is guarded; a VM without an address is turned away
+                    ' above, and other lookup failures are not caught here.
                     Try
                         rdpprocess.Start()
                     Catch ex As Exception
@@ -196,12 +201,12 @@ Public Class ExtensionAwareTMI
 
                 d = p(j)
 
-                ' Returns the ipAddress of the first "guest" property found. If there is none, the
-                ' result is Nothing.
+                ' Returns the ipAddress of the first "guest" property found. If there is none, or
+                ' the guest reports no address, the result is Nothing.
                 If d.name = "guest" Then
                     Dim vmGuestinfo As VimApi.GuestInfo = New VimApi.GuestInfo
                     vmGuestinfo = d.val
-                    gethostname = vmGuestinfo.ipAddress.ToString
+                    gethostname = vmGuestinfo.ipAddress
                     Return gethostname
                 End If
 

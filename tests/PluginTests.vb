@@ -86,6 +86,43 @@ Public Class PluginTests
     End Sub
 
     <Fact>
+    Public Sub Connect_ToVmWithoutGuestAddress_ShowsTheErrorAndStartsNothing()
+        Call New Plugin2().Load(app)
+        VimApi.VimService.Servers(FIRST_URL).Add(New VimApi.ObjectContent With {
+            .obj = New VimApi.ManagedObjectReference With {.Value = "vm-off", .type = "VirtualMachine"},
+            .propSet = {New VimApi.DynamicProperty With {.name = "config", .val = New VimApi.VirtualMachineConfigInfo},
+                        New VimApi.DynamicProperty With {.name = "guest", .val = New VimApi.GuestInfo}}})
+        Dim menu As ClientExtension = app.Extensions(Menus.Inventory.VirtualMachine).Single()
+        menu.SetContext(New ManagedObjectReference With {.Id = "vm-off", .ServerUuid = app.ServerList(0).ServiceInstance.ServerUuid})
+        menu.Activate()
+        Dim failure As Exception = Nothing
+
+        ' The error is a MessageBox, shown on a thread of its own and closed here once it opens.
+        Dim click As New Threading.Thread(
+            Sub()
+                Try
+                    DirectCast(menu.Content, ToolStripMenuItem).PerformClick()
+                Catch ex As Exception
+                    failure = ex
+                End Try
+            End Sub) With {.IsBackground = True}
+        click.Start()
+        Dim deadline As Date = Date.Now.AddSeconds(20)
+        While Application.OpenForms.Count = 0 AndAlso click.IsAlive AndAlso Date.Now < deadline
+            Threading.Thread.Sleep(100)
+        End While
+        Assert.Null(failure)
+        Dim shown As Form = Application.OpenForms.Cast(Of Form)().Single()
+        ' Mono's MessageBox keeps its text in a field of its own.
+        Assert.Equal("Could Not Connect to Specificed VM", shown.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(shown))
+        shown.Invoke(New MethodInvoker(AddressOf shown.Close))
+
+        Assert.True(click.Join(TimeSpan.FromSeconds(20)), "the error did not close")
+        Assert.False(Directory.Exists(Path.Combine(home, "IxrinoRDP")))
+        Assert.False(File.Exists(Path.Combine(home, "mstsc.log")))
+    End Sub
+
+    <Fact>
     Public Sub SettingsView_Save_IsUsedByTheNextConnect()
         Call New Plugin2().Load(app)
         Dim settings As RDP_Configure = OpenSettingsView()
