@@ -417,9 +417,9 @@ Module vc_functions
         ' This is done by passing the filter spec to the retrieve properties method exposed by the property collector object.
         propertyFilterSpecs = New PropertyFilterSpec() {propFilterSpec}
         Try
-            ' Runs on the module-level VCConnection, so that connection must already be logged in
-            ' before calling.
-            retrieveResult = VCConnection.RetrieveProperties(RootFolderCollector, propertyFilterSpecs)
+            ' Runs on the session passed in, so that session must already be logged in before
+            ' calling.
+            retrieveResult = VCsession.RetrieveProperties(RootFolderCollector, propertyFilterSpecs)
             ' as result is an array just return the array back to the calling function
             Return retrieveResult
 
