@@ -8,6 +8,7 @@ Public Class PluginTests
     Private Const FIRST_URL As String = "https://localhost/sdk"
     Private ReadOnly home As String = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
     Private ReadOnly app As New VIApp
+    Private clientFailure As Exception
 
     Public Sub New()
         Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\Ixrino", False)
@@ -21,7 +22,7 @@ Public Class PluginTests
             app.ServerList.Add(server)
             VimApi.VimService.Servers(url) = New List(Of VimApi.ObjectContent)
         Next
-        For Each vm As String() In {New String() {"vm-1", "127.0.0.11"}, New String() {"vm-2", "127.0.0.12"}}
+        For Each vm As String() In {New String() {"vm-1", "127.0.0.11"}, New String() {"vm-2", "127.0.0.12"}, New String() {"vm-off", Nothing}}
             VimApi.VimService.Servers(FIRST_URL).Add(New VimApi.ObjectContent With {
                 .obj = New VimApi.ManagedObjectReference With {.Value = vm(0), .type = "VirtualMachine"},
                 .propSet = {New VimApi.DynamicProperty With {.name = "config", .val = New VimApi.VirtualMachineConfigInfo},
@@ -29,13 +30,18 @@ Public Class PluginTests
         Next
     End Sub
 
-    ''' <summary>Selects the VM, opens the menu and clicks "Connect via RDP"; returns the .rdp file and the client's log line.</summary>
-    Private Function Connect(ByVal vmId As String, ByVal address As String) As String()
-        Assert.True(Environment.GetEnvironmentVariable("PATH").Split(":"c).Any(Function(d) File.Exists(Path.Combine(d, "mstsc.exe"))), "stubs/ must be on PATH")
+    ''' <summary>Selects the VM and opens the menu; returns its "Connect via RDP" item.</summary>
+    Private Function ConnectItemFor(ByVal vmId As String) As ToolStripMenuItem
         Dim menu As ClientExtension = app.Extensions(Menus.Inventory.VirtualMachine).Single()
         menu.SetContext(New ManagedObjectReference With {.Id = vmId, .ServerUuid = app.ServerList(0).ServiceInstance.ServerUuid})
         menu.Activate()
-        DirectCast(menu.Content, ToolStripMenuItem).PerformClick()
+        Return DirectCast(menu.Content, ToolStripMenuItem)
+    End Function
+
+    ''' <summary>Clicks "Connect via RDP" for the VM; returns the .rdp file and the client's log line.</summary>
+    Private Function Connect(ByVal vmId As String, ByVal address As String) As String()
+        Assert.True(Environment.GetEnvironmentVariable("PATH").Split(":"c).Any(Function(d) File.Exists(Path.Combine(d, "mstsc.exe"))), "stubs/ must be on PATH")
+        ConnectItemFor(vmId).PerformClick()
 
         Dim log As String = Path.Combine(home, "mstsc.log")
         Dim deadline As Date = Date.Now.AddSeconds(20)
@@ -43,6 +49,23 @@ Public Class PluginTests
             Threading.Thread.Sleep(100)
         End While
         Return {File.ReadAllText(Path.Combine(home, "IxrinoRDP", address & ".rdp")), File.ReadAllText(log).Trim()}
+    End Function
+
+    ''' <summary>
+    ''' Does the client's part on a thread of its own, for a MessageBox never returns here; what it
+    ''' throws is kept in clientFailure.
+    ''' </summary>
+    Private Function StartClientThread(ByVal clientPart As Action) As Threading.Thread
+        Dim client As New Threading.Thread(
+            Sub()
+                Try
+                    clientPart()
+                Catch ex As Exception
+                    clientFailure = ex
+                End Try
+            End Sub) With {.IsBackground = True}
+        client.Start()
+        Return client
     End Function
 
     Private Function OpenSettingsView() As RDP_Configure
@@ -88,30 +111,15 @@ Public Class PluginTests
     <Fact>
     Public Sub Connect_ToVmWithoutGuestAddress_ShowsTheErrorAndStartsNothing()
         Call New Plugin2().Load(app)
-        VimApi.VimService.Servers(FIRST_URL).Add(New VimApi.ObjectContent With {
-            .obj = New VimApi.ManagedObjectReference With {.Value = "vm-off", .type = "VirtualMachine"},
-            .propSet = {New VimApi.DynamicProperty With {.name = "config", .val = New VimApi.VirtualMachineConfigInfo},
-                        New VimApi.DynamicProperty With {.name = "guest", .val = New VimApi.GuestInfo}}})
-        Dim menu As ClientExtension = app.Extensions(Menus.Inventory.VirtualMachine).Single()
-        menu.SetContext(New ManagedObjectReference With {.Id = "vm-off", .ServerUuid = app.ServerList(0).ServiceInstance.ServerUuid})
-        menu.Activate()
-        Dim failure As Exception = Nothing
+        Dim connectItem As ToolStripMenuItem = ConnectItemFor("vm-off")
 
-        ' The error is a MessageBox, shown on a thread of its own and closed here once it opens.
-        Dim click As New Threading.Thread(
-            Sub()
-                Try
-                    DirectCast(menu.Content, ToolStripMenuItem).PerformClick()
-                Catch ex As Exception
-                    failure = ex
-                End Try
-            End Sub) With {.IsBackground = True}
-        click.Start()
+        ' The error is a MessageBox, closed here once it opens.
+        Dim click As Threading.Thread = StartClientThread(AddressOf connectItem.PerformClick)
         Dim deadline As Date = Date.Now.AddSeconds(20)
         While Application.OpenForms.Count = 0 AndAlso click.IsAlive AndAlso Date.Now < deadline
             Threading.Thread.Sleep(100)
         End While
-        Assert.Null(failure)
+        Assert.Null(clientFailure)
         Dim shown As Form = Application.OpenForms.Cast(Of Form)().Single()
         ' Mono's MessageBox keeps its text in a field of its own.
         Assert.Equal("Could Not Connect to Specificed VM", shown.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(shown))
@@ -164,25 +172,18 @@ Public Class PluginTests
     Public Sub ClientEvents_BeforeUnload_AreTakenWithoutWarning()
         Call New Plugin2().Load(app)
         Dim added As New ServerInfo With {.ServiceUrl = "https://localhost:9443/sdk"}
-        Dim failure As Exception = Nothing
 
-        ' A warning is a MessageBox that never returns here, so the events are raised on a thread
-        ' of their own that must end.
-        Dim client As New Threading.Thread(
+        ' A warning would never return, so the thread that raises the events must end.
+        Dim client As Threading.Thread = StartClientThread(
             Sub()
-                Try
-                    app.Inventory.ViewStyle = InventoryStyles.HostVMsView
-                    app.AddServer(added)
-                    added.RaiseUserSessionEvent(UserSessionEventType.LoggedIn)
-                    app.ServerList(0).RaiseUserSessionEvent(UserSessionEventType.LoggedOut)
-                Catch ex As Exception
-                    failure = ex
-                End Try
-            End Sub) With {.IsBackground = True}
-        client.Start()
+                app.Inventory.ViewStyle = InventoryStyles.HostVMsView
+                app.AddServer(added)
+                added.RaiseUserSessionEvent(UserSessionEventType.LoggedIn)
+                app.ServerList(0).RaiseUserSessionEvent(UserSessionEventType.LoggedOut)
+            End Sub)
 
         Assert.True(client.Join(TimeSpan.FromSeconds(20)), "a callback before Unload showed the warning")
-        Assert.Null(failure)
+        Assert.Null(clientFailure)
     End Sub
 
 End Class
