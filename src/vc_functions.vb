@@ -4,7 +4,6 @@ Imports System.Net.Security
 Imports System.Security.Cryptography.X509Certificates
 Imports System.IO
 Imports System.Security.Permissions
-Imports VIPlugins
 Imports VimApi
 Imports Microsoft.Win32
 
