@@ -56,9 +56,6 @@ Public Class ExtensionAwareTMI
     End Sub
 
     Protected Overrides Sub OnClick(ByVal e As System.EventArgs)
-        Dim Display As String
-
-
         MyBase.OnClick(e)
 
         ' Registry.GetValue returns Nothing when the key itself is missing, and "never" when the
@@ -76,7 +73,7 @@ Public Class ExtensionAwareTMI
 
         ' Called for its side effect: it points selected_vm_MOREF at the selected virtual machine
         ' before that reference's properties are read below.
-        Display = GetDisplayString()
+        GetDisplayString()
 
         Dim pc As VimApi.ObjectContent() = view_object(VCConnection, selected_vm_MOREF)
         'parse name from reservoir
@@ -84,15 +81,12 @@ Public Class ExtensionAwareTMI
             Dim p As Array = pc(i).propSet
 
             For j As Integer = 0 To p.Length - 1
-                Dim d As VimApi.DynamicProperty = New VimApi.DynamicProperty
-
-                d = p(j)
+                Dim d As VimApi.DynamicProperty = p(j)
                 Dim buddy As String
                 ' One mstsc process is started for every "config" property returned, so the guest
                 ' is looked up and launched once per match.
                 If d.name = "config" Then
-                    Dim vmConfig_Info As VimApi.VirtualMachineConfigInfo = New VimApi.VirtualMachineConfigInfo
-                    vmConfig_Info = d.val
+                    Dim vmConfig_Info As VimApi.VirtualMachineConfigInfo = d.val
                     ' The guest IP address is passed as both arguments, so the connection targets
                     ' the address rather than a DNS name.
                     buddy = find_gethostname(selected_vm_MOREF)
@@ -123,7 +117,7 @@ Public Class ExtensionAwareTMI
                             ' The stored size is "width,height", so "1024,768" becomes " /w:1024
                             ' /h:768". C(1) needs a comma in the value.
                             C = Split(RES_KEY_PATH, ",")
-                            rdpprocess.StartInfo.Arguments = str & " /w:" & C(0).ToString & " /h:" & C(1).ToString
+                            rdpprocess.StartInfo.Arguments = str & " /w:" & C(0) & " /h:" & C(1)
                         End If
                     End If
 
@@ -190,24 +184,19 @@ Public Class ExtensionAwareTMI
 
     End Function
     Public Function find_gethostname(ByVal VM_MOREF As VimApi.ManagedObjectReference) As String
-        Dim gethostname As String = Nothing
         Dim pc As VimApi.ObjectContent() = view_object(VCConnection, VM_MOREF)
         'parse name from reservoir
         For i As Integer = 0 To pc.Length - 1
             Dim p As Array = pc(i).propSet
 
             For j As Integer = 0 To p.Length - 1
-                Dim d As VimApi.DynamicProperty = New VimApi.DynamicProperty
-
-                d = p(j)
+                Dim d As VimApi.DynamicProperty = p(j)
 
                 ' Returns the ipAddress of the first "guest" property found. If there is none, or
                 ' the guest reports no address, the result is Nothing.
                 If d.name = "guest" Then
-                    Dim vmGuestinfo As VimApi.GuestInfo = New VimApi.GuestInfo
-                    vmGuestinfo = d.val
-                    gethostname = vmGuestinfo.ipAddress
-                    Return gethostname
+                    Dim vmGuestinfo As VimApi.GuestInfo = d.val
+                    Return vmGuestinfo.ipAddress
                 End If
 
             Next
@@ -445,9 +434,6 @@ Public Class Plugin2
     Private Sub OnViewExtensionContextChanged(ByVal sender As Extension)
 
         OnAnyCallback()
-
-        Dim tcib As RDP_Configure = TryCast(sender.Content, RDP_Configure)
-
 
     End Sub
 
