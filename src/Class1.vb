@@ -60,14 +60,14 @@ Public Class ExtensionAwareTMI
 
         ' Registry.GetValue returns Nothing when the key itself is missing, and "never" when the
         ' key exists but has no screenres value.
-        Dim extKey As String = DirectCast(Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Software\Ixrino\Plugins\RDP", "screenres", "never"), String)
+        Dim storedScreenRes As String = DirectCast(Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Software\Ixrino\Plugins\RDP", "screenres", "never"), String)
 
         ' VB's = treats Nothing and "" as equal, so a missing key or an empty value matches this
         ' check and the next; this one also matches "never" (no size saved). Each seeds "800,600".
-        If extKey = "" Or extKey = "never" Then
+        If storedScreenRes = "" Or storedScreenRes = "never" Then
             Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Software\Ixrino\Plugins\RDP", "screenres", "800,600", Microsoft.Win32.RegistryValueKind.String)
         End If
-        If extKey = Nothing Then
+        If storedScreenRes = Nothing Then
             Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Software\Ixrino\Plugins\RDP", "screenres", "800,600", Microsoft.Win32.RegistryValueKind.String)
         End If
 
@@ -82,20 +82,20 @@ Public Class ExtensionAwareTMI
 
             For j As Integer = 0 To p.Length - 1
                 Dim d As VimApi.DynamicProperty = p(j)
-                Dim buddy As String
+                Dim guestAddress As String
                 ' One mstsc process is started for every "config" property returned, so the guest
                 ' is looked up and launched once per match.
                 If d.name = "config" Then
                     Dim vmConfig_Info As VimApi.VirtualMachineConfigInfo = d.val
                     ' The guest IP address is passed as both arguments, so the connection targets
                     ' the address rather than a DNS name.
-                    buddy = find_gethostname(selected_vm_MOREF)
+                    guestAddress = find_gethostname(selected_vm_MOREF)
                     ' A powered-off VM, or one without guest tools, reports no address to connect to.
-                    If buddy = "" Then
+                    If guestAddress = "" Then
                         MessageBox.Show("Could Not Connect to Specificed VM")
                         Exit Sub
                     End If
-                    Dim str As String = assemble_RDP_connection_File(buddy, buddy)
+                    Dim rdpFile As String = assemble_RDP_connection_File(guestAddress, guestAddress)
                     Dim rdpprocess As New System.Diagnostics.Process 'this is an instance of the class used to run the process
                     rdpprocess.StartInfo.WorkingDirectory = System.Environment.SystemDirectory
 
@@ -106,18 +106,18 @@ Public Class ExtensionAwareTMI
                     ' Only the "rdpconnect" menu set up in Plugin2 gets size switches; any other
                     ' extension starts mstsc with no arguments.
                     If _associatedExtension.Id = "rdpconnect" Then
-                        Dim RES_KEY_PATH As String = getRegistryKey()
+                        Dim screenRes As String = getScreenResolution()
 
-                        If RES_KEY_PATH = "Full Screen" Then
+                        If screenRes = "Full Screen" Then
                             ' The mstsc /f switch opens the session full screen instead of at a
                             ' fixed size.
-                            rdpprocess.StartInfo.Arguments = str & " /f "
+                            rdpprocess.StartInfo.Arguments = rdpFile & " /f "
                         Else
-                            Dim C() As String
+                            Dim widthHeight() As String
                             ' The stored size is "width,height", so "1024,768" becomes " /w:1024
-                            ' /h:768". C(1) needs a comma in the value.
-                            C = Split(RES_KEY_PATH, ",")
-                            rdpprocess.StartInfo.Arguments = str & " /w:" & C(0) & " /h:" & C(1)
+                            ' /h:768". widthHeight(1) needs a comma in the value.
+                            widthHeight = Split(screenRes, ",")
+                            rdpprocess.StartInfo.Arguments = rdpFile & " /w:" & widthHeight(0) & " /h:" & widthHeight(1)
                         End If
                     End If
 
@@ -248,12 +248,12 @@ Public Class Plugin2
         VCConnection.CookieContainer.Add(server.UserSession.SessionCookie)
         VCConnection.Url = vc_functions.my_vcserver
 
-        Dim SC As New VimApi.ManagedObjectReference
-        SC.Value = "ServiceInstance"
-        SC.type = "ServiceInstance"
+        Dim serviceInstance As New VimApi.ManagedObjectReference
+        serviceInstance.Value = "ServiceInstance"
+        serviceInstance.type = "ServiceInstance"
         ' "ServiceInstance" is the fixed root managed object of the VI API; its ServiceContent is
         ' kept for later calls.
-        vc_functions.SC = VCConnection.RetrieveServiceContent(SC)
+        vc_functions.SC = VCConnection.RetrieveServiceContent(serviceInstance)
 
     End Sub
 

@@ -31,17 +31,17 @@ Module vc_functions
 
         'registry entry to specify local devices for rdp
 
-        Dim reg1 As String
+        Dim localDevicesKey As String
 
-        reg1 = "HKEY_CURRENT_USER\Software\Microsoft\Terminal Server Client\LocalDevices"
+        localDevicesKey = "HKEY_CURRENT_USER\Software\Microsoft\Terminal Server Client\LocalDevices"
 
         'Use local drives 
-        Microsoft.Win32.Registry.SetValue(reg1, server_name, 76, RegistryValueKind.DWord)
+        Microsoft.Win32.Registry.SetValue(localDevicesKey, server_name, 76, RegistryValueKind.DWord)
 
         ' look for location of plugins
-        Dim vc2_path As String
+        Dim pluginsPath As String
 
-        vc2_path = Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\VMware, Inc.\VMware Virtual Infrastructure Client", "PluginsPath", "never")
+        pluginsPath = Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\VMware, Inc.\VMware Virtual Infrastructure Client", "PluginsPath", "never")
 
         'build connection file as string
 
@@ -205,20 +205,20 @@ Module vc_functions
         ' With Append False, a file with the same name is replaced on every call instead of
         ' growing.
         Dim Append As Boolean = False
-        Dim file_path1 As String
+        Dim documentsPath As String
 
         ' Personal is the user's Documents folder, e.g. C:\Users\name\Documents. The result is
         ' then C:\Users\name\Documents\IxrinoRDP\vm1.rdp for filename "vm1".
-        file_path1 = System.Environment.GetFolderPath(Environment.SpecialFolder.Personal)
+        documentsPath = System.Environment.GetFolderPath(Environment.SpecialFolder.Personal)
 
         ' The folder name is spelled the same here, below, and in the returned path: file names
         ' are case-sensitive outside Windows.
-        If Directory.Exists(file_path1 & "\IxrinoRDP") = False Then
-            Directory.CreateDirectory(file_path1 & "\IxrinoRDP")
+        If Directory.Exists(documentsPath & "\IxrinoRDP") = False Then
+            Directory.CreateDirectory(documentsPath & "\IxrinoRDP")
         End If
 
         ' open file to sw - write content - close it
-        sw = New StreamWriter(file_path1 & "\IxrinoRDP\" & filename & ".rdp", Append, System.Text.Encoding.Unicode)
+        sw = New StreamWriter(documentsPath & "\IxrinoRDP\" & filename & ".rdp", Append, System.Text.Encoding.Unicode)
         ' Encoding.Unicode writes UTF-16 little-endian with a byte-order mark.
         sw.Write(config_string)
         ' Closing flushes the content before the path is returned, so the file is complete when
@@ -227,12 +227,12 @@ Module vc_functions
         sw.Close()
 
         'return path string
-        Return ("""" & file_path1 & "\IxrinoRDP\" & filename & ".rdp""")
+        Return ("""" & documentsPath & "\IxrinoRDP\" & filename & ".rdp""")
     End Function
 
     ' function to get screen resolution from registry
 
-    Public Function getRegistryKey() As String
+    Public Function getScreenResolution() As String
 
         Dim result As String
 
